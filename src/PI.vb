@@ -227,7 +227,7 @@ Public Class PI
         _PluginSettings = clsPluginSettings.DeserializeFromXML(SettingArgs.SettingValue)
 
         'Show Property Grid
-        Dim CancelArgs As New ComponentModel.CancelEventArgs With {.Cancel = True}
+        Dim CancelArgs As New System.ComponentModel.CancelEventArgs With {.Cancel = True}
         ' Cancel starts as True, so the edit is discarded unless a handler sets it False,
         ' including when nothing handles the event.
         RaiseEvent PropertyGridSettings(_PluginSettings, CancelArgs)
