@@ -28,7 +28,7 @@ Public Class PI
         Dim enuSendType As enumSMSSendType = [Enum].Parse(GetType(enumSMSSendType), xeSMS.Attribute("SendType").Value)
         Dim strMessage As String = xeSMS.Attribute("Message").Value
         'Send Message
-        Dim EndAddr As New System.ServiceModel.EndpointAddress("https://api.clickatell.com/soap/webservice.php?WSDL")
+        Dim EndAddr As New System.ServiceModel.EndpointAddress(_Settings.ServiceAddress)
         ' If the auth reply is empty or doesn't start with "OK", the block ends without sending,
         ' throwing or adding any Response attribute.
         Using cMsg As New ClickatellProxy.PushServerWSPortTypeClient(New System.ServiceModel.BasicHttpBinding(System.ServiceModel.BasicHttpSecurityMode.Transport), EndAddr)
@@ -72,7 +72,7 @@ Public Class PI
                         Next
                     Case enumSMSSendType.SingleMsgPerReq
                         For i As Integer = 0 To xeSMS.Elements.Count - 1
-                            Dim xeMsg As XElement = xeSMS.Elements(i)
+                            Dim xeMsg As XElement = xeSMS.Elements()(i)
                             Dim lstAttr As List(Of XAttribute) = xeMsg.Attributes.
                                 Where(Function(a) a.Name.LocalName.StartsWith("VS_", StringComparison.InvariantCultureIgnoreCase)).ToList
                             Dim strMessageNew As String = strMessage
