@@ -11,15 +11,17 @@ Public Class clsPluginSettings
     Public Property Enabled As Boolean
     Public Property ServiceAddress As String = "https://api.clickatell.com/soap/webservice.php?WSDL"
 
+    Private Shared ReadOnly Serializer As New Xml.Serialization.XmlSerializer(GetType(clsPluginSettings))
+
     Public Shared Function DeserializeFromXML(strXML As String) As clsPluginSettings
         Using sr As New IO.StringReader(strXML)
-            Return New Xml.Serialization.XmlSerializer(GetType(clsPluginSettings)).Deserialize(sr)
+            Return Serializer.Deserialize(sr)
         End Using
     End Function
 
     Public Function SerializeToXML() As String
         Using sw As New IO.StringWriter
-            Call New Xml.Serialization.XmlSerializer(GetType(clsPluginSettings)).Serialize(sw, Me)
+            Serializer.Serialize(sw, Me)
             Return sw.ToString
         End Using
     End Function
