@@ -29,8 +29,8 @@ Public Class PI
         Dim strMessage As String = xeSMS.Attribute("Message").Value
         'Send Message
         Dim EndAddr As New System.ServiceModel.EndpointAddress(_Settings.ServiceAddress)
-        ' If the auth reply is empty or doesn't start with "OK", the block ends without sending,
-        ' throwing or adding any Response attribute.
+        ' If the auth reply is empty or doesn't start with "OK", nothing is sent and an exception
+        ' carries the reply.
         Using cMsg As New ClickatellProxy.PushServerWSPortTypeClient(New System.ServiceModel.BasicHttpBinding(System.ServiceModel.BasicHttpSecurityMode.Transport), EndAddr)
             'get SessionID
             Dim strSessionID As String = cMsg.auth(_Settings.APIID, _Settings.UserName, _Settings.Password)
@@ -92,6 +92,8 @@ Public Class PI
                     Case Else
                         Throw New NotImplementedException("SMS Send Type '{0}' it not yet implemented in Clickatel.SendSMS!".FormatWith([Enum].GetName(GetType(enumSMSSendType), enuSendType)))
                 End Select
+            Else
+                Throw New Exception("Clickatell authentication failed: '{0}'!".FormatWith(strSessionID))
             End If
         End Using
     End Sub
@@ -103,7 +105,7 @@ Public Class PI
 
     Public ReadOnly Property SortOrder As Byte Implements iJ2BasePI.SortOrder
         Get
-            ' Loaded once and cached; later saves from EditSettings don't reset _Settings.
+            ' Loaded once and cached; a save from EditSettings replaces the cache.
             GetSettings()
             Return _Settings.SortOrder
         End Get
@@ -238,6 +240,7 @@ Public Class PI
         ' just loaded.
         SettingArgs.SettingAction = PluginSettingsEventArgs.enumSettingAction.StoreSetting
         RaiseSettingAction(SettingArgs)
+        _Settings = _PluginSettings
     End Sub
 
     Private Sub GetSettings()

@@ -52,9 +52,9 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub AuthRefusedSendsNothing()
+    Public Sub AuthRefusedThrowsAndSendsNothing()
         Dim sms = <SMS SendType="MultipleMsgPerReq" Message="Hi"><To Mobile="447000000001"/></SMS>
-        Plugin("wrong").SendSMS(sms)
+        Assert.Throws(Of Exception)(Sub() Plugin("wrong").SendSMS(sms))
         Assert.Null(sms.<To>.@Response)
         Assert.Empty(Sent())
     End Sub
