@@ -13,7 +13,6 @@ Public Class PI
     ''' attributes, and each child needs a Mobile attribute.
     ''' </summary>
     Public Sub SendSMS(ByRef xeSMS As XElement) Implements IBSPI.iSMSGateway.SendSMS
-        Dim lstResponse As New List(Of String)
         'Get Setting
         Dim _Settings As clsPluginSettings = Nothing
         Dim SettingArgs As New PluginSettingsEventArgs With {.SettingAction = J2BasePI.PluginSettingsEventArgs.enumSettingAction.LoadSetting,
