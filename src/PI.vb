@@ -51,7 +51,7 @@ Public Class PI
                 Select Case enuSendType
                     Case enumSMSSendType.MultipleMsgPerReq
                         'split messagees into groups
-                        For Each xeGroup As IEnumerable(Of XElement) In xeSMS.Elements.SplitEnumerable(_Settings.SplitIntoSubGroupSize).Select(Function(g) g.AsEnumerable)
+                        For Each xeGroup As IEnumerable(Of XElement) In xeSMS.Elements.SplitEnumerable(_Settings.SplitIntoSubGroupSize)
                             ' One request per group of at most SplitIntoSubGroupSize recipients,
                             ' all receiving the same unpersonalised text.
                             arrMsgReturn = cMsg.sendmsg(strSessionID, _Settings.APIID, _Settings.UserName, _Settings.Password,
